@@ -352,13 +352,19 @@ Public Class CCommandList
 
   Public Function GetCommands(ByVal aTransId As IProcessTransId, ByVal aType As CCommand.eType, ByVal abOnlyOne As Boolean) As CCommandList
     Dim aList As New CCommandList
+    ' An unsealed list is searched through its priority-ordered commands of aType, so that nPos
+    ' counts the same positions that the search's start does.
+    Dim aSearch As CCommandList = Me
+    If Not IsSealed Then
+      aSearch = GetCommands(CCommand.eClass.ccDevice, aType)
+    End If
     Dim nPos As Integer = 0
     While nPos <> -1
       ' Restarting at nPos + 1 collects every matching command in priority order, or only the
       ' first one when abOnlyOne is set.
-      nPos = Find(aTransId, aType, nPos)(0)
+      nPos = aSearch.Find(aTransId, aType, nPos)(0)
       If nPos <> -1 Then
-        Dim aCommand As CCommand = Me(nPos)
+        Dim aCommand As CCommand = aSearch(nPos)
         aList.AddParamCloned(aCommand)
         nPos = nPos + 1
         If abOnlyOne Then
@@ -499,6 +505,7 @@ Public Class CCommandList
     Dim bResult As Boolean
     Dim nLastCmdOrder As Integer = -1
     Dim nLastParamOrder As Integer = -1
+    Dim aLastTransId As IProcessTransId = Nothing
     bResult = True
     Dim i As Integer
     ' Found IDs must follow a nondecreasing command index and, within one command, a
@@ -515,7 +522,7 @@ Public Class CCommandList
             Dim aLastCommand As CCommand = CType(m_Commands(nLastCmdOrder), CCommand)
             Dim aCommand As CCommand = CType(m_Commands(nCmdOrder), CCommand)
             CTraceLog.TraceWarning("SatisfyTransIdOrder: {0} (command {1}) must be defined before {2} (command {3})", _
-              New Object() {aTransIdList(i - 1).ServerKey, aLastCommand.ID, aTransIdList(i).ServerKey, aCommand.ID})
+              New Object() {aLastTransId.ServerKey, aLastCommand.ID, aTransIdList(i).ServerKey, aCommand.ID})
           End If
         End If
         If nLastCmdOrder = nCmdOrder AndAlso nLastParamOrder > nParamOrder Then
@@ -523,11 +530,12 @@ Public Class CCommandList
           If Not abSilent Then
             Dim aCommand As CCommand = CType(m_Commands(nLastCmdOrder), CCommand)
             CTraceLog.TraceWarning("SatisfyTransIdOrder: {0} is defined before {1} in command {2}", _
-              New Object() {aTransIdList(i - 1).ServerKey, aTransIdList(i).ServerKey, aCommand.ID})
+              New Object() {aLastTransId.ServerKey, aTransIdList(i).ServerKey, aCommand.ID})
           End If
         End If
         nLastCmdOrder = nCmdOrder
         nLastParamOrder = nParamOrder
+        aLastTransId = aTransIdList(i)
       ElseIf abStrongly Then
         bResult = False
         If Not abSilent Then

@@ -36,23 +36,24 @@ Public Class CCommandList
   End Sub
 
   ''' <summary>
-  ''' With abClone True each command gets its own ParamClone. With False the ArrayList itself is
-  ''' shared, so an add to one list shows in the other.
+  ''' With abClone True each command gets its own ParamClone, added to mappers of the new list's
+  ''' own. With False the ArrayList itself is shared, so an add to one list shows in the other.
   ''' </summary>
   Protected Sub New(ByVal aCommandList As CCommandList, ByVal abClone As Boolean)
     If abClone Then
       m_Commands = New ArrayList
+      m_Mappers = New CMapper(3) {}
       Dim i As Integer
       For i = 0 To aCommandList.m_Commands.Count - 1
         Dim aCommand As CCommand = aCommandList(i).ParamClone()
-        m_Commands.Add(aCommand)
+        Add(aCommand, False)
       Next
     Else
       m_Commands = aCommandList.m_Commands
     End If
-    ' Array.Clone copies only the slots, so the CMapper objects stay shared with the source.
-    ' m_nSealed is not copied, so the new list starts unsealed.
-    If Not aCommandList.m_Mappers Is Nothing Then
+    ' Without abClone, Array.Clone copies only the slots, so the CMapper objects stay shared with
+    ' the source. m_nSealed is not copied, so the new list starts unsealed.
+    If Not abClone AndAlso Not aCommandList.m_Mappers Is Nothing Then
       m_Mappers = CType(aCommandList.m_Mappers.Clone(), CMapper())
     End If
   End Sub
@@ -703,10 +704,10 @@ Public Class CCommandList
     Public Function Seal() As ArrayList
       m_CommandList = CommandList()
       Dim aCommands As ArrayList = m_CommandList.m_Commands
-      ' The mapper gives up its state, and the returned ArrayList now belongs to the sealed
-      ' list.
+      ' The mapper gives up its priority list, so it takes no more adds, and the returned
+      ' ArrayList now belongs to the sealed list. Its sorted list, which holds that same
+      ' ArrayList, stays for CommandList().
       m_PriorityList = Nothing
-      m_CommandList = Nothing
       Return aCommands
     End Function
 

@@ -119,6 +119,8 @@ Public Class CCommandListTests
     Assert.Equal(3, aList.GetCountOf(CCommand.eClass.ccDevice, CCommand.eType.ctReadWrite))
     Assert.Equal(1, aList.GetCountOf(CCommand.eClass.ccPseudo, CCommand.eType.ctRead))
     Assert.Equal(0, aList.GetCountOf(CCommand.eClass.ccPseudo, CCommand.eType.ctWrite))
+    ' A sealed list still counts its commands.
+    Assert.Equal(2, aList.GetCommands(CCommand.eType.ctRead).GetCountOf(CCommand.eClass.ccDevice, CCommand.eType.ctRead))
   End Sub
 
   <Fact>
@@ -145,6 +147,8 @@ Public Class CCommandListTests
     Assert.Equal("RW, A", Ids(aList.GetCommands(CCommand.eType.ctRead)))
     Assert.Equal("PS", Ids(aList.GetCommands(CCommand.eClass.ccPseudo)))
     Assert.Equal("A", Ids(aList.GetFirstCommand()))
+    ' A sealed list selects from its own commands.
+    Assert.Equal("RW, A", Ids(aList.GetCommands(CCommand.eType.ctRead).GetCommands(CCommand.eType.ctRead)))
   End Sub
 
   <Fact>
@@ -209,6 +213,12 @@ Public Class CCommandListTests
     Assert.Equal(1, aClone.SetValue(TransId("T"), aValue))
     Assert.Same(aValue, aClone.GetValue(TransId("T")))
     Assert.Same(CProcessValue.Empty, aList.GetValue(TransId("T")))
+    ' The clone maps its own commands: an add to it leaves the source alone, and a clone of a
+    ' sealed list is searched by priority.
+    aClone.Add(Cmd("A"))
+    Assert.Equal("B", Ids(aList.GetCommands(CCommand.eType.ctRead)))
+    Assert.Same(aValue, aClone.GetCommands(CCommand.eType.ctRead)(0).GetValue(0))
+    Assert.Equal(New Integer() {0, 0}, aList.GetCommands(CCommand.eType.ctRead).Clone().Find(TransId("T"), CCommand.eType.ctRead, 0))
   End Sub
 
   <Fact>

@@ -246,7 +246,7 @@ Public Class CCommandList
 
   '-----------------------------------------------------------------------
 
-  Default Public ReadOnly Property [Me](ByVal anIndex As Integer) As CCommand
+  Default Public ReadOnly Property Item(ByVal anIndex As Integer) As CCommand
     Get
       Try
         ' An index out of range yields Nothing instead of an exception.

@@ -158,7 +158,7 @@ Public Class CCommandList
       Return False
     End If
     Dim aCmdType As CCommand.eType = aCommand.Type
-    Dim aTypes() As CCommand.eType = Nothing
+    Dim aTypes() As CCommand.eType
     ' A read-write command is registered in both the read and the write mapper of its class.
     If aCmdType = CCommand.eType.ctReadWrite Then
       aTypes = gTypes
@@ -240,7 +240,7 @@ Public Class CCommandList
 
   Protected ReadOnly Property IsSealed() As Boolean
     Get
-      Return Not (m_nSealed = -1)
+      Return m_nSealed <> -1
     End Get
   End Property
 
@@ -321,7 +321,7 @@ Public Class CCommandList
   End Function
 
   Public Function GetCountOf(ByVal aClass As CCommand.eClass, ByVal aType As CCommand.eType) As Integer
-    Dim aTypes() As CCommand.eType = Nothing
+    Dim aTypes() As CCommand.eType
     ' A read-write command sits in both mappers, so for ctReadWrite it is counted twice.
     ' Example: one read command and one read-write command give 3.
     If aType = CCommand.eType.ctReadWrite Then
@@ -404,8 +404,7 @@ Public Class CCommandList
       If aMapper Is Nothing Then
         Return aList
       End If
-      Dim aMapped As CCommandList = aMapper.CommandList()
-      aList.Add(aMapped)
+      aList.Add(aMapper.CommandList())
       aList.Seal(aClass, aType)
       Return aList
     Catch ex As Exception
@@ -448,9 +447,7 @@ Public Class CCommandList
   End Function
 
   Public Function GetValue(ByVal aTransId As IProcessTransId) As CProcessValue
-    Dim nPos As Integer
-    Dim aValue As CProcessValue = CProcessValue.Empty
-    nPos = 0
+    Dim nPos As Integer = 0
     ' Returns the value from the first command in storage order that holds aTransId, or
     ' CProcessValue.Empty if none does.
     While nPos <> -1
@@ -458,11 +455,10 @@ Public Class CCommandList
       nPos = anResult(0)
       If nPos <> -1 Then
         Dim aCommand As CCommand = Me(nPos)
-        aValue = aCommand.GetValue(anResult(1))
-        Return aValue
+        Return aCommand.GetValue(anResult(1))
       End If
     End While
-    Return aValue
+    Return CProcessValue.Empty
   End Function
 
   Public Function CalcMetric() As Double
@@ -480,8 +476,7 @@ Public Class CCommandList
     ' An empty list counts as being of every type.
     For i = 0 To m_Commands.Count - 1
       Dim aCommand As CCommand = CType(m_Commands(i), CCommand)
-      Dim bIsType As Boolean = aCommand.IsTypeOf(aType)
-      If Not bIsType Then
+      If Not aCommand.IsTypeOf(aType) Then
         Return False
       End If
     Next
@@ -503,11 +498,10 @@ Public Class CCommandList
     If Count = 0 Then
       Return False
     End If
-    Dim bResult As Boolean
+    Dim bResult As Boolean = True
     Dim nLastCmdOrder As Integer = -1
     Dim nLastParamOrder As Integer = -1
     Dim aLastTransId As IProcessTransId = Nothing
-    bResult = True
     Dim i As Integer
     ' Found IDs must follow a nondecreasing command index and, within one command, a
     ' nondecreasing parameter order. Example: A in command 2 followed by B in command 1 fails.
@@ -712,13 +706,10 @@ Public Class CCommandList
     End Function
 
     Private Function Compare(ByVal x As Object, ByVal y As Object) As Integer Implements IComparer.Compare
-      Dim aCommand As CCommand
       Dim bWrite As Boolean = (m_CmdType = CCommand.eType.ctWrite)
-      aCommand = CastCommand(x)
       ' Write mappers compare write priority, read mappers read priority.
-      Dim nPriorityX As Integer = aCommand.Priority(bWrite)
-      aCommand = CastCommand(y)
-      Dim nPriorityY As Integer = aCommand.Priority(bWrite)
+      Dim nPriorityX As Integer = CastCommand(x).Priority(bWrite)
+      Dim nPriorityY As Integer = CastCommand(y).Priority(bWrite)
       ' Equal priorities fall back to insertion position, so ties keep insertion order even
       ' though ArrayList.Sort is not stable.
       If nPriorityX = nPriorityY Then

@@ -54,7 +54,7 @@ Public MustInherit Class CCommandDesc
   ' Parameter's data type
   Public MustOverride Function GetDataType(ByVal anIndex As Integer) As CCommandDataType
 
-  ' Write request bytes order
+  ' Read request bytes order
   Public MustOverride Function GetReadRequestOrder(ByVal anIndex As Integer) As Integer
   ''' <summary>
   ''' Request and response orders are kept per direction, so one parameter can sit at a different
